@@ -217,7 +217,7 @@ Module Main
                     ElseIf (os.wSuiteMask And VER_SUITE_WH_SERVER) > 0 Then
                         OSName = "WindowsHomeServer"
                         'Windows x64 
-                    ElseIf os.wProductType = VER_NT_WORKSTATION And System.IntPtr.Size = 8 Then
+                    ElseIf os.wProductType = VER_NT_WORKSTATION And System.Environment.Is64BitOperatingSystem Then
                         OSName = "WindowsXP"
                     Else
                         OSName = "WindowsServer2003"

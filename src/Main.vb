@@ -122,14 +122,14 @@ Module Main
         Dim os As New OSVERSIONINFOEX()
         ' 156 = five 4-byte fields + 128 ANSI chars + three Shorts + two Bytes, which is the
         ' OSVERSIONINFOEX size for GetVersionExA.
-        os.dwOSVersionInfoSize = 156 'OSVERSIONINFOEXバージョンの設定
+        os.dwOSVersionInfoSize = OSVERSIONINFOEX_SIZE 'OSVERSIONINFOEXバージョンの設定
         Dim R As Integer
         R = GetVersionEx(os)
         If R = 0 Then
             ' 148 = five 4-byte fields + 128 chars, which is the plain OSVERSIONINFO. After this
             ' call wSuiteMask and wProductType stay 0, so the checks below never see a
             ' workstation.
-            os.dwOSVersionInfoSize = 148 'OSVERSIONINFO形式の場合は148を設定
+            os.dwOSVersionInfoSize = OSVERSIONINFO_SIZE 'OSVERSIONINFO形式の場合は148を設定
             GetVersionEx(os)
         End If
 

@@ -32,7 +32,7 @@ Module Main
         Dim lpMinimumApplicationAddress As Long
         Dim lpMaximumApplicationAddress As Long
         Dim dwActiveProcessorMask As Long
-        Dim dwNumberOrfProcessors As Long
+        Dim dwNumberOfProcessors As Long
         Dim dwProcessorType As Long
         Dim dwAllocationGranularity As Long
         Dim dwReserved As Long

@@ -84,8 +84,6 @@ Module Main
             ' Any exception thrown while detecting the OS, such as a WMI failure, lands in the
             ' Catch below, and the tool is not started.
             Dim OS As String = GetOSVersionName()
-            ' プロセス起動オブジェクトを作成
-            Dim p As System.Diagnostics.Process
             ' 起動情報オブジェクトを作成
             Dim i As New System.Diagnostics.ProcessStartInfo()
             ' 起動するファイルのパスを指定する
@@ -102,7 +100,7 @@ Module Main
                 i.Verb = "RunAs"
             End If
             ' アプリケーションを起動
-            p = System.Diagnostics.Process.Start(i)
+            System.Diagnostics.Process.Start(i)
             Return
         Catch ex As Exception
             ' This is also reached when the user declines the elevation prompt, because
@@ -123,9 +121,7 @@ Module Main
         ' 156 = five 4-byte fields + 128 ANSI chars + three Shorts + two Bytes, which is the
         ' OSVERSIONINFOEX size for GetVersionExA.
         os.dwOSVersionInfoSize = OSVERSIONINFOEX_SIZE 'OSVERSIONINFOEXバージョンの設定
-        Dim R As Integer
-        R = GetVersionEx(os)
-        If R = 0 Then
+        If GetVersionEx(os) = 0 Then
             ' 148 = five 4-byte fields + 128 chars, which is the plain OSVERSIONINFO. After this
             ' call wSuiteMask and wProductType stay 0, so the checks below never see a
             ' workstation.

@@ -145,8 +145,8 @@ Module Main
         ' A version such as "10.0.19041" splits into "10", "0", "19041". If no instance was
         ' returned, WmiVer is "" and index 1 throws.
         Dim WmiVerList() As String = WmiVer.Split(".")
-        Dim WmiVerMajor As String = WmiVerList(0).ToString
-        Dim WmiVerMinor As String = WmiVerList(1).ToString
+        Dim WmiVerMajor As String = WmiVerList(0)
+        Dim WmiVerMinor As String = WmiVerList(1)
 
         If osInfo.Platform = PlatformID.Win32NT Then
             ' The major number here comes from WMI, while the other branches use

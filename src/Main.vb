@@ -85,22 +85,22 @@ Module Main
             ' Catch below, and the tool is not started.
             Dim OS As String = GetOSVersionName()
             ' 起動情報オブジェクトを作成
-            Dim i As New System.Diagnostics.ProcessStartInfo()
+            Dim startInfo As New System.Diagnostics.ProcessStartInfo()
             ' 起動するファイルのパスを指定する
-            i.FileName = Application.StartupPath & "\ChangeSQLServer.exe"
+            startInfo.FileName = Application.StartupPath & "\ChangeSQLServer.exe"
             ' アプリケーションを起動する
-            i.WindowStyle = ProcessWindowStyle.Normal
+            startInfo.WindowStyle = ProcessWindowStyle.Normal
             ' アプリケーションを管理者権限で実行する
-            i.UseShellExecute = True
+            startInfo.UseShellExecute = True
             ' Only the exact name "WindowsXP" skips elevation. Windows 2000, Server 2003, a 64-bit
             ' 5.2 workstation already mapped to "WindowsXP", and the fallback "不明" behave as
             ' follows: all but the 64-bit workstation get "RunAs". "RunAs" takes effect only
             ' because UseShellExecute is True.
             If OS <> "WindowsXP" Then
-                i.Verb = "RunAs"
+                startInfo.Verb = "RunAs"
             End If
             ' アプリケーションを起動
-            System.Diagnostics.Process.Start(i)
+            System.Diagnostics.Process.Start(startInfo)
             Return
         Catch ex As Exception
             ' This is also reached when the user declines the elevation prompt, because
